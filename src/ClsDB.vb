@@ -1,0 +1,19 @@
+''' <summary>
+''' Connection strings of the SQL Server instances: the Ver6 databases are on SCHOOLPRO, the Ver5
+''' SQL databases on SQLEXPRESS.
+''' </summary>
+Public Class ClsDB
+    Public Function GetServerConnection(ByVal DbName As String) As String
+        Dim InstanceName As String = ""
+        Dim ps As String = ""
+        If String.Compare(DbName, "Sp_dbv60sql", True) = 0 Or String.Compare(DbName, "未返却図書60sql", True) = 0 Then
+            InstanceName = "(local)\SCHOOLPRO"
+            ps = "<SA_PASSWORD_SCHOOLPRO>"
+        Else
+            InstanceName = "(local)\SQLEXPRESS"
+            ps = "<SA_PASSWORD_SQLEXPRESS>"
+        End If
+
+        Return "Data Source = " & InstanceName & ";Initial Catalog = " & DbName & ";User ID = sa;Password = " & ps & ";Connect Timeout=60;"
+    End Function
+End Class

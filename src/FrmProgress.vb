@@ -1,0 +1,6 @@
+''' <summary>
+''' The progress dialog that ProgressBarControl shows on its own thread.
+''' </summary>
+Public Class FrmProgress
+
+End Class
