@@ -23,6 +23,9 @@ case "${1:-}" in
     ;;
   start)
     dotnet build src/YoyakuUnMatchDel.vbproj -nologo -v q
+    # The Access sample beside the program, made from the seed when missing.
+    bin=src/bin/Debug/net48
+    [ -f "$bin/Sp_dbv50.mdb" ] || sqlite3 "$bin/Sp_dbv50.mdb" < stubs/seed.sql
     # The program works in sandbox/: C:\Backup is a folder of that name there.
     mkdir -p sandbox && cd sandbox
     mono "$top/src/bin/Debug/net48/YoyakuUnMatchDel.exe"
