@@ -10,6 +10,20 @@ Public Module SampleDb
         Execute(path, IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, seed)))
     End Sub
 
+    ''' <summary>
+    ''' Fresh sample databases of the SQL Server stand-in, which runs in the tests' working folder, and
+    ''' no pooled connection left to them.
+    ''' </summary>
+    Public Sub MakeSqlServer()
+        Data.SqlClient.SqlConnection.ClearAllPools()
+        For Each db In {"SCHOOLPRO/Sp_dbv60sql", "SQLEXPRESS/Sp_dbv50sql"}
+            Make("mssql/" & db & ".mdf", "seed.sql")
+        Next
+        For Each db In {"SCHOOLPRO/未返却図書60sql", "SQLEXPRESS/未返却図書sql"}
+            Make("mssql/" & db & ".mdf", "seed_mihenkyaku.sql")
+        Next
+    End Sub
+
     Public Sub Execute(ByVal path As String, ByVal sql As String)
         Using cn As New SqliteConnection("Data Source=" & path)
             cn.Open()
@@ -19,18 +33,23 @@ Public Module SampleDb
         End Using
     End Sub
 
-    ''' <summary>The reservations left, each as "ID|生徒番号", in file order.</summary>
-    Public Function Reservations(ByVal path As String) As List(Of String)
+    ''' <summary>The rows of a query, each as its values joined with "|".</summary>
+    Public Function Query(ByVal path As String, ByVal sql As String) As List(Of String)
         Dim rows As New List(Of String)
         Using cn As New SqliteConnection("Data Source=" & path & ";FailIfMissing=True")
             cn.Open()
-            Using cmd As New SqliteCommand("SELECT [ID], [生徒番号] FROM [Ｔ＿予約]", cn), dr = cmd.ExecuteReader()
+            Using cmd As New SqliteCommand(sql, cn), dr = cmd.ExecuteReader()
                 While dr.Read()
-                    rows.Add(dr(0).ToString() & "|" & dr(1).ToString())
+                    rows.Add(String.Join("|", Enumerable.Range(0, dr.FieldCount).Select(Function(i) dr(i).ToString())))
                 End While
             End Using
         End Using
         Return rows
+    End Function
+
+    ''' <summary>The reservations left, each as "ID|生徒番号", in file order.</summary>
+    Public Function Reservations(ByVal path As String) As List(Of String)
+        Return Query(path, "SELECT [ID], [生徒番号] FROM [Ｔ＿予約]")
     End Function
 
 End Module
