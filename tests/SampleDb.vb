@@ -1,5 +1,8 @@
 Imports Mono.Data.Sqlite
 
+' The tests share the stand-in's databases and the open message boxes: one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Makes and reads the SQLite sample databases of the stand-ins from the seeds in stubs/.
 ''' </summary>
