@@ -418,8 +418,9 @@ Public Class ClsRestore
 
         strInfo = e.Message
         ' Example: "45 パーセント処理されました。" gives indexstr 2, and Substring(0, 2) = "45", so the bar
-        ' shows 45. An index of 0 or -1 means no number comes before the phrase.
-        indexstr = e.Message.LastIndexOf(" パーセント処理されました。")
+        ' shows 45. An index of 0 or -1 means no number comes before the phrase. The first
+        ' occurrence is taken, since Mono's SqlClient repeats the message's text in e.Message.
+        indexstr = e.Message.IndexOf(" パーセント処理されました。")
 
         ' インフォメッセージにパーセント記述が無い時
         If indexstr < 1 Then
