@@ -14,6 +14,8 @@ Public Class ClsDB
             ps = "<SA_PASSWORD_SQLEXPRESS>"
         End If
 
-        Return "Data Source = " & InstanceName & ";Initial Catalog = " & DbName & ";User ID = sa;Password = " & ps & ";Connect Timeout=60;"
+        ' No pooling: a restore kills the sessions in its databases, and a pooled connection would
+        ' come back dead in the next run.
+        Return "Data Source = " & InstanceName & ";Initial Catalog = " & DbName & ";User ID = sa;Password = " & ps & ";Connect Timeout=60;Pooling=False;"
     End Function
 End Class

@@ -14,11 +14,9 @@ Public Module SampleDb
     End Sub
 
     ''' <summary>
-    ''' Fresh sample databases of the SQL Server stand-in, which runs in the tests' working folder, and
-    ''' no pooled connection left to them.
+    ''' Fresh sample databases of the SQL Server stand-in, which runs in the tests' working folder.
     ''' </summary>
     Public Sub MakeSqlServer()
-        Data.SqlClient.SqlConnection.ClearAllPools()
         For Each db In {"SCHOOLPRO/Sp_dbv60sql", "SQLEXPRESS/Sp_dbv50sql"}
             Make("mssql/" & db & ".mdf", "seed.sql")
         Next
