@@ -43,4 +43,17 @@ Public Class AccessEditionTests
         Assert.Equal("", kekka.LogExists)
     End Sub
 
+    <Fact>
+    Public Sub MissingAccessFile_ShowsTheErrorAndLeavesTheStepUnfinished()
+        IO.File.Delete(mdb)
+
+        Using dialogs As New Dialogs
+            Dim kekka = New ClsYoyaku().YoyakuUpDate("Sp_dbv50.mdb")
+
+            Assert.EndsWith("ClsAccessDB:Open", dialogs.Texts.Single())
+            Assert.Equal("", kekka.strKekka)
+            Assert.Equal(0, kekka.TaisyoCnt)
+        End Using
+    End Sub
+
 End Class
