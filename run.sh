@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # ./run.sh test   builds the program and runs the tests.
-# ./run.sh start  builds the program and starts it.
+# ./run.sh start  builds the program and starts it, with the SQL Server stand-in.
 # Both use the current DISPLAY, or a new Xvfb with the openbox window manager when none is set.
 set -eu
 cd "$(dirname "$0")"

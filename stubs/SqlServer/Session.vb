@@ -41,9 +41,6 @@ Friend Class Session
                         instance.Execute(Me, sql, New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase), tokens, False, tds)
                     Case 3
                         Rpc(body)
-                    Case 6
-                        tokens.Done(&HFD, TokenWriter.DoneAttention, 0, 0)
-                        tds.Send(tokens.Take())
                 End Select
             Loop
         Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is ObjectDisposedException

@@ -76,7 +76,6 @@ Friend Class TokenWriter
     Public Const DoneMore As UShort = 1
     Public Const DoneError As UShort = 2
     Public Const DoneCount As UShort = &H10
-    Public Const DoneAttention As UShort = &H20
     ' The collation sent with character columns: Japanese (LCID 0x411), case-insensitive.
     Private Shared ReadOnly Collation As Byte() = {&H11, &H4, &H10, 0, 0}
 
@@ -202,7 +201,7 @@ Friend Class TokenWriter
                         If isNull Then
                             w.Write(UShort.MaxValue)
                         Else
-                            Dim bytes As Byte() = Encoding.Unicode.GetBytes(If(TypeOf v Is Byte(), BitConverter.ToString(DirectCast(v, Byte())), Convert.ToString(v)))
+                            Dim bytes As Byte() = Encoding.Unicode.GetBytes(Convert.ToString(v))
                             w.Write(CUShort(bytes.Length))
                             w.Write(bytes)
                         End If
