@@ -108,7 +108,8 @@ Friend Class Instance
     Public Sub Execute(ByVal session As Session, ByVal sql As String, ByVal parameters As Dictionary(Of String, String), ByVal tokens As TokenWriter, ByVal rpc As Boolean, ByVal tds As TdsConnection)
         Dim doneToken As Byte = If(rpc, CByte(&HFF), CByte(&HFD))
         Try
-            Dim use As Match = Regex.Match(sql, "^\s*USE\s+" & Ident & "\s*;?", RegexOptions.IgnoreCase)
+            Dim usePattern As New Regex("^\s*USE\s+" & Ident & "\s*;?", RegexOptions.IgnoreCase)
+            Dim use As Match = usePattern.Match(sql)
             While use.Success
                 Dim db As String = Value(use.Groups(1).Value, parameters)
                 If Not Exists(db) Then Throw New SqlError(911, "データベース '" & db & "' が存在しません。名前が正しく入力されていることを確認してください。")
@@ -116,7 +117,7 @@ Friend Class Instance
                 session.Database = db
                 tokens.Done(doneToken, TokenWriter.DoneMore, &HC9, 0)
                 sql = sql.Substring(use.Length)
-                use = Regex.Match(sql, "^\s*USE\s+" & Ident & "\s*;?", RegexOptions.IgnoreCase)
+                use = usePattern.Match(sql)
             End While
 
             Dim m As Match

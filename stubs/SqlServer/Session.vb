@@ -112,16 +112,12 @@ Friend Class Session
                 values.Add(New KeyValuePair(Of String, String)(name, ReadValue(body, pos)))
             End While
         Catch ex As NotSupportedException
-            tokens.Message(&HAA, 8016, 16, ex.Message, instance.ServerName)
-            tokens.Done(&HFE, TokenWriter.DoneError, 0, 0)
-            tds.Send(tokens.Take())
+            RpcError(8016, ex.Message)
             Return
         End Try
 
         If Not String.Equals(procName, "sp_executesql", StringComparison.OrdinalIgnoreCase) OrElse values.Count < 1 Then
-            tokens.Message(&HAA, 2812, 16, "ストアド プロシージャ '" & procName & "' が見つかりませんでした。", instance.ServerName)
-            tokens.Done(&HFE, TokenWriter.DoneError, 0, 0)
-            tds.Send(tokens.Take())
+            RpcError(2812, "ストアド プロシージャ '" & procName & "' が見つかりませんでした。")
             Return
         End If
         Dim parameters As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
@@ -129,6 +125,13 @@ Friend Class Session
             parameters(p.Key) = p.Value
         Next
         instance.Execute(Me, values(0).Value, parameters, tokens, True, tds)
+    End Sub
+
+    ''' <summary>Answers an RPC call that cannot run with an error.</summary>
+    Private Sub RpcError(ByVal number As Integer, ByVal text As String)
+        tokens.Message(&HAA, number, 16, text, instance.ServerName)
+        tokens.Done(&HFE, TokenWriter.DoneError, 0, 0)
+        tds.Send(tokens.Take())
     End Sub
 
     ''' <summary>A parameter value of type nvarchar, nchar or nvarchar(max); Nothing for NULL.</summary>
