@@ -12,6 +12,7 @@ Public Class ProgressBarControl : Implements IDisposable
     Private closing As Boolean = False
     Private ownerForm As System.Windows.Forms.Form
     Private thread As System.Threading.Thread
+    Private runError As System.Exception
 
     '変数を外部で参照可能にする
     Public Property ValuePercent() As Integer
@@ -147,6 +148,9 @@ Public Class ProgressBarControl : Implements IDisposable
         ' Blocks until the dialog is first activated, so m_statusForm exists and the property
         ' setters can Invoke on it once Show returns.
         startEvent.WaitOne()
+        If runError IsNot Nothing Then
+            Throw runError
+        End If
     End Sub
 
     '起動（蛹k)
@@ -174,7 +178,7 @@ Public Class ProgressBarControl : Implements IDisposable
             ' outside its range.
             m_statusForm.ProgressBar.Minimum = _minimum
             m_statusForm.ProgressBar.Maximum = _maximum
-            m_statusForm.ProgressBar.Value = _value
+            m_statusForm.ProgressBar.Value = m_ValuePercent
 
             'オーナーが指定されている場合は、その中央に表示されるようにする
             If Not (ownerForm Is Nothing) Then
@@ -189,7 +193,11 @@ Public Class ProgressBarControl : Implements IDisposable
             m_statusForm.Dispose()
 
         Catch ex As System.Exception
-            Throw ex
+            ' Show rethrows it on the caller's thread; Close and the setters then leave the form
+            ' alone.
+            runError = ex
+            m_statusForm = Nothing
+            startEvent.[Set]()
         End Try
     End Sub
 
@@ -211,7 +219,13 @@ Public Class ProgressBarControl : Implements IDisposable
 #Region "IDisposable Support"
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        m_statusForm.Invoke(New MethodInvoker(AddressOf m_statusForm.Dispose))
+        ' After Close, Run disposes the form itself once ShowDialog returns.
+        If m_statusForm IsNot Nothing AndAlso Not closing Then
+            m_statusForm.Invoke(New MethodInvoker(AddressOf m_statusForm.Dispose))
+        End If
+        If startEvent IsNot Nothing Then
+            startEvent.Close()
+        End If
     End Sub
 
 

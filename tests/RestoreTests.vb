@@ -75,4 +75,27 @@ Public Class RestoreTests
         Assert.DoesNotContain("3|1002", SampleDb.Reservations(MainDb))
     End Sub
 
+    <Fact>
+    Public Sub ProgressDialog_ShowsTheValueSetBeforeShow_AndDisposesAfterClose()
+        Using prg As New ProgressBarControl
+            prg.ValuePercent = 40
+            prg.Show()
+            Dim frm = Application.OpenForms.OfType(Of FrmProgress)().Single()
+            Assert.Equal(40, frm.ProgressBar.Value)
+            prg.Close()
+            ' Dispose comes after the dialog's thread has disposed the form.
+            Assert.True(Threading.SpinWait.SpinUntil(Function() frm.IsDisposed, 5000))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ProgressDialog_ThatCannotBeShown_GivesTheErrorToTheCaller()
+        ' The value 0 lies below the minimum.
+        Using prg As New ProgressBarControl
+            prg.Minimum = 10
+            Assert.Throws(Of ArgumentOutOfRangeException)(Sub() prg.Show())
+        End Using
+        Assert.Empty(Application.OpenForms.OfType(Of FrmProgress)())
+    End Sub
+
 End Class
