@@ -24,7 +24,8 @@ Public Class ClsDBBackUp
             With SqlCmd
                 .Parameters.AddWithValue("@DBName", DBName)
                 .Parameters.AddWithValue("@BackUpFile", IO.Path.Combine(strBackUpPath, FileName))
-                .CommandTimeout = 180
+                ' No time limit, as for the restore: a large database takes as long as it takes.
+                .CommandTimeout = 0
                 .ExecuteNonQuery()
             End With
 

@@ -71,16 +71,19 @@ Public Class ClsRestore
         ' Sets ServerName, which every later DBCon call uses as the data source. It also opens the
         ' connection that those calls reuse.
         If Not server(InstanceName, DBName) Then
+            DBClose()
             blnRET = False
             Return blnRET
         End If
 
         If Not dbv60_Restore(DBName) Then
+            DBClose()
             Cursor.Current = Cursors.Arrow
             Return False
         End If
 
         If Not Mihenkyaku_Restore(MihenkyakuDBName) Then
+            DBClose()
             Cursor.Current = Cursors.Arrow
             Return False
         End If
@@ -211,9 +214,8 @@ Public Class ClsRestore
                 .Parameters.AddWithValue("@PhysicalDataName", strPhysicalDataName)
                 .Parameters.AddWithValue("@LogicalLogName", strLogicalLogName)
                 .Parameters.AddWithValue("@PhysicalLogName", strPhysicalLogName)
-                ' The value is in seconds, so a restore running longer than 180 seconds ends with
-                ' a timeout exception.
-                .CommandTimeout = 180
+                ' No time limit: a restore cut off part way would leave the database unusable.
+                .CommandTimeout = 0
                 .ExecuteNonQuery()
             End With
 
@@ -334,6 +336,10 @@ Public Class ClsRestore
         Try
             DBCon(ServerName, strDB)
             bakDBList.Clear()
+            strLogicalDataName = String.Empty
+            strPhysicalDataName = String.Empty
+            strLogicalLogName = String.Empty
+            strPhysicalLogName = String.Empty
             strSQL = "SELECT name, physical_name FROM sys.master_files"
             strSQL += " WHERE database_id = DB_ID(@DBName)"
             SqlCmd = New SqlCommand(strSQL, SqlCn)
@@ -348,7 +354,7 @@ Public Class ClsRestore
             While (sqlDR.Read())
                 ' The first row is taken as the data file, and each later row overwrites the log
                 ' names, so with more than two files the last one is used as the log. With no
-                ' rows, the fields keep the previous call's values.
+                ' rows, the fields stay empty.
                 i = i + 1
                 If i = 1 Then
                     strLogicalDataName = sqlDR("name")
