@@ -282,7 +282,7 @@ Public Class ClsYoyaku
                 oCommand.Dispose()
             End If
 
-            If oConn.State <> ConnectionState.Closed Then
+            If oConn IsNot Nothing AndAlso oConn.State <> ConnectionState.Closed Then
                 oConn.Close()
             End If
 
@@ -463,7 +463,7 @@ Public Class ClsYoyaku
                 da_Access.Dispose()
             End If
 
-            If Not (oConn.State = ConnectionState.Closed) Then
+            If oConn IsNot Nothing AndAlso Not (oConn.State = ConnectionState.Closed) Then
                 oConn.Close()
             End If
 
@@ -741,7 +741,7 @@ Public Class ClsYoyaku
                 oCommand.Dispose()
             End If
 
-            If oConn.State <> ConnectionState.Closed Then
+            If oConn IsNot Nothing AndAlso oConn.State <> ConnectionState.Closed Then
                 oConn.Close()
             End If
 
