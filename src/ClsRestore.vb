@@ -458,11 +458,11 @@ Public Class ClsRestore
     Private Sub DBCon(ByVal InstanceName As String, Optional ByVal _DBName As String = "")
         Dim ps As String = ""
         Dim strDB As String = ""
-        ' The sa password depends on which instance is targeted.
+        ' The sa password depends on which instance is targeted; it comes from the settings.
         If InstanceName.Contains("SCHOOLPRO") Then
-            ps = "<SA_PASSWORD_SCHOOLPRO>"
+            ps = Configuration.ConfigurationManager.AppSettings("SA_PASSWORD_SCHOOLPRO")
         Else
-            ps = "<SA_PASSWORD_SQLEXPRESS>"
+            ps = Configuration.ConfigurationManager.AppSettings("SA_PASSWORD_SQLEXPRESS")
         End If
 
         ' The connection is opened only once and reused by later calls until DBClose sets SqlCn to
