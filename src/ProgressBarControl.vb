@@ -58,7 +58,6 @@ Public Class ProgressBarControl : Implements IDisposable
     Private _title As String = "進行状況"
     Private _minimum As Integer = 0
     Private _maximum As Integer = 100
-    Private _value As Integer = 0
     Private _message As String = ""
 #End Region
 
