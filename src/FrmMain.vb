@@ -39,7 +39,7 @@ Public Class FrmMain
                 ' The Text of the checked radio button is matched against fixed strings below, so
                 ' renaming a button's Text in the designer makes that edition fall into the error
                 ' branch.
-                Me.SchoolPROVersion = DirectCast(rdo, RadioButton).Text
+                Me.SchoolPROVersion = rdo.Text
                 Exit For
             End If
         Next
@@ -80,16 +80,16 @@ Public Class FrmMain
             Me.strBackUpFileName = "予約不整合データ削除処理前_SchoolProBkup_" & dt.ToString("yyyyMMdd-HHmmss") & ".Bak"
 
             'バックアップ処理
-            Dim DbBackUpAccess As New ClsDBBackUp
+            Dim DbBackUp As New ClsDBBackUp
             'バックアップ
-            If DbBackUpAccess.DB_BKUP(tosyoDBName, Me.strBackUpFileName) = False Then Me.Cursor = Cursors.Default : Exit Sub
+            If DbBackUp.DB_BKUP(tosyoDBName, Me.strBackUpFileName) = False Then Me.Cursor = Cursors.Default : Exit Sub
             ' Both databases are backed up under the same file name. Restore later receives only
             ' this one path, with both database names. Any failed backup stops the run before
             ' anything is deleted.
-            If DbBackUpAccess.DB_BKUP(mihenkyakuDBName, Me.strBackUpFileName) = False Then Me.Cursor = Cursors.Default : Exit Sub
+            If DbBackUp.DB_BKUP(mihenkyakuDBName, Me.strBackUpFileName) = False Then Me.Cursor = Cursors.Default : Exit Sub
         End If
         'バックアップファイルパス
-        Dim bukadoFileName As String = System.IO.Path.Combine(Me.strBackUpPath, Me.strBackUpFileName)
+        Dim backUpFilePath As String = System.IO.Path.Combine(Me.strBackUpPath, Me.strBackUpFileName)
 
         'ログデータクリア
         ErrorLogPath = ""
@@ -154,7 +154,7 @@ Public Class FrmMain
         If dialogRet = Windows.Forms.DialogResult.OK Then
             'OKボタンがクリックされたとき
             '---復元処理へ
-            Dim resRestore As Boolean = Restore(bukadoFileName, tosyoDBName, mihenkyakuDBName)
+            Dim resRestore As Boolean = Restore(backUpFilePath, tosyoDBName, mihenkyakuDBName)
             If resRestore = True Then
                 MessageBox.Show("データ復元が完了しました。エラーログを確認し問題解決後に再度実行してください。", "復元", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Me.Cursor = Cursors.Default
@@ -201,7 +201,7 @@ Public Class FrmMain
     'リストの結果を元にデータセット作成
     Private Sub DG_DataSet(ByVal objKekkaList As List(Of ClsKekka))
         ' The grid is unbound and its columns removed so that DG_Display builds the columns afresh
-        ' before GD_Style sizes them.
+        ' before DG_Style sizes them.
         DGKekka.DataSource = Nothing
         DGKekka.Columns.Clear()
 
@@ -230,7 +230,7 @@ Public Class FrmMain
     ''' relies on the column order in DG_Init. The names used below must also match DG_Init, or the
     ''' lookup fails.
     ''' </summary>
-    Private Sub GD_Style()
+    Private Sub DG_Style()
         '----カラムサイズ[サイズ][表示位置]
         Dim clmNo As Integer = 0 'カラムのインデックス
         For Each c As DataGridViewColumn In DGKekka.Columns
@@ -375,7 +375,7 @@ Public Class FrmMain
     End Function
 
     ''' <summary>
-    ''' Binding has to come before GD_Style, since the columns exist only after DataSource is set.
+    ''' Binding has to come before DG_Style, since the columns exist only after DataSource is set.
     ''' </summary>
     Private Sub DG_Display()
         '読込データをデータセット
@@ -384,7 +384,7 @@ Public Class FrmMain
         DGKekka.DataSource = _dataTable
 
         'スタイル記述
-        Call GD_Style()
+        Call DG_Style()
 
     End Sub
 
