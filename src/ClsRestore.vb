@@ -220,7 +220,7 @@ Public Class ClsRestore
             End With
 
         Catch ex As Exception
-            MessageBox.Show(DBName & "の復元処理に失敗しました。" & Chr(13) & Chr(10) & ex.Message & "ClsRestore:CmdRestore", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show(DBName & "の復元処理に失敗しました。" & ControlChars.CrLf & ex.Message & "ClsRestore:CmdRestore", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
             ClsLog.WriteTraceLog(DBName & "の復元処理中にエラーが発生しました。 ClsRestore: CmdRestore", ex)
             blnRET = False
             Return blnRET
@@ -330,7 +330,7 @@ Public Class ClsRestore
     ''' <summary>
     ''' データベース論理ファイル名とデータベース物理ファイル名を取得します
     ''' </summary>
-    Private Function GetLogicalAndPhysicalName(ByVal strDB) As Boolean
+    Private Function GetLogicalAndPhysicalName(ByVal strDB As String) As Boolean
         Dim strSQL As String = String.Empty
         Dim blnRET As Boolean = True
         Try
@@ -344,7 +344,7 @@ Public Class ClsRestore
             strSQL += " WHERE database_id = DB_ID(@DBName)"
             SqlCmd = New SqlCommand(strSQL, SqlCn)
             With SqlCmd
-                .Parameters.AddWithValue("@DBName", If(CStr(strDB), String.Empty))
+                .Parameters.AddWithValue("@DBName", If(strDB, String.Empty))
                 sqlDR = .ExecuteReader()
             End With
 
@@ -379,7 +379,7 @@ Public Class ClsRestore
     ''' <summary>
     ''' 3.復元元と復元先の種類をチェックする
     ''' </summary>
-    Private Function RestoreChk(ByVal DBName) As Boolean
+    Private Function RestoreChk(ByVal DBName As String) As Boolean
         Dim blnRet As Boolean = False
         ' This is a case-insensitive match against the database name of any backup set in the
         ' file.
@@ -420,7 +420,7 @@ Public Class ClsRestore
 #Region "数値をプログレスバーに反映"
         Dim strInfo As String
         Dim indexstr As Integer
-        Dim int As Integer
+        Dim percent As Integer
 
         strInfo = e.Message
         ' Example: "45 パーセント処理されました。" gives indexstr 2, and Substring(0, 2) = "45", so the bar
@@ -436,13 +436,13 @@ Public Class ClsRestore
         Try
             ' This is an implicit String-to-Integer conversion. Text that is not a number throws,
             ' and that message is skipped.
-            int = strInfo.Substring(0, indexstr)
+            percent = strInfo.Substring(0, indexstr)
         Catch ex As Exception
             Return False
         End Try
 
         If prg IsNot Nothing Then
-            prg.ValuePercent = int
+            prg.ValuePercent = percent
         End If
 #End Region
         Return True
