@@ -101,7 +101,7 @@ Public Class ProgressBarControl : Implements IDisposable
             _maximum = Value
 
             If Not (m_statusForm Is Nothing) Then
-                m_statusForm.Invoke(New MethodInvoker(AddressOf SetProgressMaximun))
+                m_statusForm.Invoke(New MethodInvoker(AddressOf SetProgressMaximum))
             End If
         End Set
     End Property
@@ -152,7 +152,7 @@ Public Class ProgressBarControl : Implements IDisposable
         End If
     End Sub
 
-    '起動（蛹k)
+    '起動（オーナーなし）
     Public Overloads Sub Show()
         Show(Nothing)
         Return
@@ -204,10 +204,10 @@ Public Class ProgressBarControl : Implements IDisposable
     Private Sub SetProgressValuePercent()
         ' The value must lie within Minimum..Maximum or the ProgressBar throws, and Invoke passes
         ' that exception back to the caller.
-        m_statusForm.ProgressBar.Value = (m_ValuePercent)
+        m_statusForm.ProgressBar.Value = m_ValuePercent
     End Sub
     Private Sub SetMsgValue()
-        m_statusForm.LblMsg.Text = (_setMsg)
+        m_statusForm.LblMsg.Text = _setMsg
     End Sub
 
     Private Sub ProgressClose()
@@ -239,7 +239,7 @@ Public Class ProgressBarControl : Implements IDisposable
     End Sub
 
     '最大値
-    Private Sub SetProgressMaximun()
+    Private Sub SetProgressMaximum()
         If m_statusForm IsNot Nothing And Not m_statusForm.IsDisposed Then
             m_statusForm.ProgressBar.Maximum = _maximum
         End If
